@@ -77,7 +77,7 @@ Public Class EvneVex
         WriteLog("HOST;-;Sistema Operativo:" & My.Computer.Info.OSFullName, False)
 
         Dim hostEntry = Dns.GetHostEntry(Environment.MachineName)
-        For Each ip As IPAddress In hostEntry.AddressList
+        For Each ip As System.Net.IPAddress In hostEntry.AddressList
             If ip.AddressFamily = AddressFamily.InterNetwork Then
                 WriteLog("HOST;-;IP:" & ip.ToString(), False)
             End If
@@ -207,10 +207,10 @@ Public Class EvneVex
                 Dim arrRange() As String
                 arrRange = r.Split("-")
                 If arrRange.Count = 2 Then
-                    If Not IpAddress.IsIP(arrRange(0)) Then
+                    If Not SnmpSharpNet.IpAddress.IsIP(arrRange(0)) Then
                         WriteLog("CONFIG;-;Error 1: falló la interpretación del rango de IP:" & arrRange(0), False)
                     Else
-                        If Not IpAddress.IsIP(arrRange(1)) Then
+                        If Not SnmpSharpNet.IpAddress.IsIP(arrRange(1)) Then
                             WriteLog("CONFIG;-;Error 1: falló la interpretación del rango de IP:" & arrRange(1), False)
                         Else
                             Dim arrIpSegmentFrom() As String
@@ -393,7 +393,7 @@ Public Class EvneVex
 
                 For contador = desde To hasta
                     ip = i.Prefijo & Format(contador, "0")
-                    If IpAddress.IsIP(ip) Then
+                    If SnmpSharpNet.IpAddress.IsIP(ip) Then
                         WriteLog("PROCESS;-;Consulta directa a: " & ip, True)
                         Devices.Add(ip)
                     Else
