@@ -496,6 +496,7 @@ Public Class EvneVex
 
             Dim newThread = New Thread(AddressOf .Procesar)
             newThread.Name = String.Format("Thread{0}", strIP)
+            Interlocked.Increment(clsIPCheckSnmpSharpNet.activeThreads)
             newThread.Start()
         End With
 
@@ -510,7 +511,7 @@ Public Class EvneVex
         Try
             ' Eliminar log enviado previamente
             filePath = My.Computer.FileSystem.GetParentPath(My.Settings.logFullPath)
-            fileFilter = My.Settings.logFullPath.Substring(filePath.Trim.Length + 1).Trim & "." & Format(Now, "yyyy") & "-*"
+            fileFilter = My.Settings.logFullPath.Substring(filePath.Trim.Length + 1).Trim & "_" & Format(Now, "yyyy") & "-*"
             For Each filename In My.Computer.FileSystem.GetFiles(filePath, FileIO.SearchOption.SearchTopLevelOnly, fileFilter)
                 My.Computer.FileSystem.DeleteFile(filename)
                 WriteSysLog("  Archivo eliminado:" & filename)
@@ -691,8 +692,8 @@ Public Class EvneVex
                 WriteSysLog("  Error 7: No se encontró el archivo a subir por FTP:" & filename)
             Else
                 Dim remoteFilename As String = ""
-                If filename.LastIndexOf("\") > 0 Then
-                    remoteFilename = ftpDir & filename.Substring(filename.LastIndexOf("\") + 1, filename.Length - filename.LastIndexOf("\") - 1)
+                If filename.LastIndexOfAny("\/".ToCharArray) > 0 Then
+                    remoteFilename = ftpDir & filename.Substring(filename.LastIndexOfAny("\/".ToCharArray) + 1, filename.Length - filename.LastIndexOfAny("\/".ToCharArray) - 1)
                 Else
                     remoteFilename = ftpDir & filename.Trim
                 End If

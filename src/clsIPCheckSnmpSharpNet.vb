@@ -43,7 +43,6 @@ Public Class clsIPCheckSnmpSharpNet
     ''' Procesa la ip del thread
     ''' </summary>
     Public Sub Procesar()
-        System.Threading.Interlocked.Increment(activeThreads)
         WriteLog("THREAD;" & IP & ";Inicio de proceso;Threads activos:" & activeThreads.ToString, True)
         If isAPrinter(IP) Then
             Dim SN As String = GetPrinterSN(IP)
@@ -87,8 +86,8 @@ Public Class clsIPCheckSnmpSharpNet
         Else
             WriteLog("DEVICE;" & IP & ";-;No es una impresora", True)
         End If
-        ' Pairs with the increment at the start of Procesar, so the shared count returns to
-        ' its earlier value when the device has been handled.
+        ' Pairs with the increment that EvneVex.IPCheck makes before it starts the thread, so
+        ' the shared count returns to its earlier value when the device has been handled.
         System.Threading.Interlocked.Decrement(activeThreads)
         WriteLog("THREAD;" & IP & ";Fin de proceso;Threads activos:" & activeThreads.ToString, True)
     End Sub
