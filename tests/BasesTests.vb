@@ -35,7 +35,7 @@ Public Class BasesTests
         Next
         Exec(cli, "INSERT INTO valorOid VALUES (1, 74, '127.0.0.2', @p0, 0)", "100")
         Cfg("supplies") = "0"
-        Cfg("purgeDays") = "0"
+        Cfg("purgeDays") = "45"
         PurgeOldRecords()
         Assert.Equal({"D10", "D20", "D3"}, Filas(cli, "SELECT serialnumber FROM counters ORDER BY serialnumber"))
         Cfg("purgeDays") = "7"
