@@ -66,13 +66,7 @@ Namespace SnmpSharpNet
 
         Public Sub New(ByVal host As String, ByVal community As String)
             _community = community
-            If Not Net.IPAddress.TryParse((host & "").Trim, _address) Then
-                Try
-                    _address = Dns.GetHostAddresses(host.Trim)(0)
-                Catch
-                    _address = Nothing
-                End Try
-            End If
+            Net.IPAddress.TryParse((host & "").Trim, _address)
         End Sub
 
         Public ReadOnly Property Valid As Boolean
@@ -94,6 +88,7 @@ Namespace SnmpSharpNet
             Dim pdu = Encode(&HA0, Concat(Int(id), Int(0), Int(0), Encode(&H30, binds.ToArray)))
             Dim message = Encode(&H30, Concat(Int(If(version = SnmpVersion.Ver1, 0, 1)), Encode(&H4, Encoding.ASCII.GetBytes(_community)), pdu))
 
+            Dim sinRespuesta As New SnmpException("No answer from " & _address.ToString & ": " & GetType(TimeoutException).FullName)
             Using udp As New UdpClient(_address.AddressFamily)
                 udp.Client.ReceiveTimeout = TimeoutMs
                 udp.Send(message, message.Length, New IPEndPoint(_address, 161))
@@ -104,12 +99,12 @@ Namespace SnmpSharpNet
                         Dim from As New IPEndPoint(Net.IPAddress.Any, 0)
                         answer = udp.Receive(from)
                     Catch ex As SocketException
-                        Throw New SnmpException("No answer from " & _address.ToString & ": " & GetType(TimeoutException).FullName)
+                        Throw sinRespuesta
                     End Try
                     Dim result = ParseResponse(answer, id)
                     If result IsNot Nothing Then Return If(result.Count = 0, Nothing, result)
                 Loop While DateTime.UtcNow < deadline
-                Throw New SnmpException("No answer from " & _address.ToString & ": " & GetType(TimeoutException).FullName)
+                Throw sinRespuesta
             End Using
         End Function
 
