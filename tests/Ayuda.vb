@@ -46,16 +46,7 @@ Module Ayuda
     End Function
 
     Public Sub Exec(ByVal db As String, ByVal sql As String, ByVal ParamArray valores() As Object)
-        Using cn As New SQLiteConnection("Data Source=" & db & ";Version=3;")
-            cn.Open()
-            Using cm = cn.CreateCommand
-                cm.CommandText = sql
-                For i As Integer = 0 To valores.Length - 1
-                    cm.Parameters.AddWithValue("@p" & i, valores(i))
-                Next
-                cm.ExecuteNonQuery()
-            End Using
-        End Using
+        Filas(db, sql, valores)
     End Sub
 
     ''' <summary>Cada fila, con sus columnas unidas por "|"</summary>
