@@ -25,7 +25,7 @@ Module Ayuda
     ''' runner corre sin AppDomain propio, para que el servicio encuentre su ensamblado de entrada)
     ''' y lleva logs y bases a una carpeta nueva.
     ''' </summary>
-    Public Function NuevaCarpeta() As String
+    Public Sub NuevaCarpeta()
         For Each s In XDocument.Load(GetType(Ayuda).Assembly.Location & ".config").Descendants("setting")
             Cfg(s.@name) = s.<value>.Value
         Next
@@ -38,8 +38,7 @@ Module Ayuda
         Cfg("connStringSystem") = "Data Source=" & Cfg.sysDbFullPath & ";Version=3;"
         Cfg("connStringClient") = "Data Source=" & Cfg.clientDbFullPath & ";Version=3;"
         Cfg("connStringInsumos") = "Data Source=" & Cfg.insumosDbFullPath & ";Version=3;"
-        Return Carpeta
-    End Function
+    End Sub
 
     Public Function Leer(ByVal archivo As String) As String
         Return If(File.Exists(archivo), File.ReadAllText(archivo), "")
