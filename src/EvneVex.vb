@@ -215,8 +215,8 @@ Public Class EvneVex
                         Else
                             Dim arrIpSegmentFrom() As String
                             Dim arrIpSegmentTo() As String
-                            arrIpSegmentFrom = arrRange(0).Split(".")
-                            arrIpSegmentTo = arrRange(1).Split(".")
+                            arrIpSegmentFrom = arrRange(0).Trim.Split(".")
+                            arrIpSegmentTo = arrRange(1).Trim.Split(".")
                             If arrIpSegmentFrom.Length = 4 AndAlso arrIpSegmentTo.Length = 4 AndAlso arrIpSegmentFrom(0) = arrIpSegmentTo(0) AndAlso arrIpSegmentFrom(1) = arrIpSegmentTo(1) Then
                                 Dim rangoSegmento3Desde As Long = Val(arrIpSegmentFrom(2))
                                 Dim rangoSegmento4Desde As Long = Val(arrIpSegmentFrom(3))
