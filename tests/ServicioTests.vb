@@ -19,11 +19,9 @@ Public Class ServicioTests
     Public Sub RangosUnoPorSegmentoYError1SiNoSonValidos()
         NuevaCarpeta()
         Dim s As New ServicioPrueba
-        Dim rangos = s.ParseIpRanges("10.0.1.5-10.0.3.9")
-        Assert.Equal({"10.0.1.5-9", "10.0.2.5-9", "10.0.3.5-9"},
-                     (From r As clsIpRange In rangos Select r.Prefijo & r.Desde & "-" & r.Hasta).ToArray)
-        Assert.Equal({"10.0.1.5-9", "10.0.2.5-9", "10.0.3.5-9", "10.0.4.1-2"},
-                     (From r As clsIpRange In s.ParseIpRanges("10.0.1.5 - 10.0.3.9, 10.0.4.1 - 10.0.4.2") Select r.Prefijo & r.Desde & "-" & r.Hasta).ToArray)
+        Dim rangos = Function(texto As String) (From r As clsIpRange In s.ParseIpRanges(texto) Select r.Prefijo & r.Desde & "-" & r.Hasta).ToArray
+        Assert.Equal({"10.0.1.5-9", "10.0.2.5-9", "10.0.3.5-9"}, rangos("10.0.1.5-10.0.3.9"))
+        Assert.Equal({"10.0.1.5-9", "10.0.2.5-9", "10.0.3.5-9", "10.0.4.1-2"}, rangos("10.0.1.5 - 10.0.3.9, 10.0.4.1 - 10.0.4.2"))
         Assert.Empty(s.ParseIpRanges("10.0.1.x-10.0.1.9"))
         Assert.Contains("Error 1: falló la interpretación del rango de IP:10.0.1.x", Leer(Cfg.logFullPath))
         Assert.Empty(s.ParseIpRanges("10.0.1.5-10.1.1.9"))
