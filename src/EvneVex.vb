@@ -319,6 +319,7 @@ Public Class EvneVex
     Private Sub Actualizar()
         Me.timerBroadcast.Enabled = False
 
+        Try
         Dim listaArchivos As New Collection
         AutomaticUpdate(My.Settings.sysAutomaticUpdates.Trim = "1")
         WriteLog("PROCESS;-;**************************************", False)
@@ -370,12 +371,14 @@ Public Class EvneVex
             WriteSysLog("*********************************************")
         End If
 
-        If (My.Settings.sendmailEnable = "1") Or (My.Settings.sendftpEnable = "1") Then
+        If ((My.Settings.sendmailEnable = "1") Or (My.Settings.sendftpEnable = "1")) And listaArchivos.Count > 0 Then
             ResetLog()
         End If
 
+        Finally
         Me.timerBroadcast.Interval = 1000 * 60  ' 60 segundos
         Me.timerBroadcast.Enabled = True
+        End Try
 
     End Sub
 
@@ -658,7 +661,7 @@ Public Class EvneVex
     Public Sub SendMail(ByVal files As Collection)
 
         Try
-            Dim gMailMsg As New System.Net.Mail.MailMessage(My.Settings.mailFrom, My.Settings.mailTo, My.Settings.mailSubject, My.Settings.mailBody)
+            Using gMailMsg As New System.Net.Mail.MailMessage(My.Settings.mailFrom, My.Settings.mailTo, My.Settings.mailSubject, My.Settings.mailBody)
             gMailMsg.IsBodyHtml = False
             gMailMsg.Priority = System.Net.Mail.MailPriority.High
 
@@ -666,12 +669,14 @@ Public Class EvneVex
                 gMailMsg.Attachments.Add(New System.Net.Mail.Attachment(i, "application/octet-stream"))
             Next
 
-            Dim gMailSmtp As New System.Net.Mail.SmtpClient(My.Settings.smtpServer, CInt(My.Settings.smtpPort))
+            Using gMailSmtp As New System.Net.Mail.SmtpClient(My.Settings.smtpServer, CInt(My.Settings.smtpPort))
             gMailSmtp.UseDefaultCredentials = False
             gMailSmtp.Credentials = New System.Net.NetworkCredential(My.Settings.smtpUser, My.Settings.smtpPass)
             gMailSmtp.EnableSsl = IIf(My.Settings.smtpSslEnable.Trim = "1", True, False)
             gMailSmtp.Timeout = Me._smtp_timeout * 1000
             gMailSmtp.Send(gMailMsg)
+            End Using
+            End Using
 
             WriteSysLog("  Mail enviado")
         Catch ex As Exception

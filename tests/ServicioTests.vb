@@ -61,6 +61,14 @@ Public Class ServicioTests
         s.Tick()
         Assert.Contains("Faltan 15 minutos hasta la próxima actualización", Leer(Cfg.logFullPath))
         Assert.DoesNotContain("Iniciando actualización de lecturas", Leer(Cfg.logFullPath))
+
+        ' Un ciclo que falla (la carpeta de la base del cliente no existe) deja el temporizador en marcha
+        Cfg("sysAutomaticUpdates") = "0"
+        Cfg("clientDbFullPath") = Path.Combine(Carpeta, "falta", "Client.db")
+        s.Campo("minutosDesdeUltimaActualizacion") = 15L
+        Assert.ThrowsAny(Of Exception)(AddressOf s.Tick)
+        Assert.True(s.Temporizador.Enabled)
+        s.Temporizador.Enabled = False
     End Sub
 
     <Fact>
