@@ -20,7 +20,7 @@ Module modLog
         SyncLock GetType(clsIPCheckSnmpSharpNet) 'Bloquea da una possible actualización al mismo tiempo desde diferentes hilos
 
             Try
-                Dim fs As New FileStream(FullPath, FileMode.OpenOrCreate, FileAccess.Write)
+                Using fs As New FileStream(FullPath, FileMode.OpenOrCreate, FileAccess.Write)
                 Dim sw As New StreamWriter(fs)
                 ' OpenOrCreate keeps existing content and starts at offset 0, so seeking to the
                 ' end makes this append instead of overwriting the file's start.
@@ -29,6 +29,7 @@ Module modLog
                 sw.Flush()
                 sw.Close()
                 sw = Nothing
+                End Using
             Catch ex As Exception
                 'Maneja y lanza la excepcion si lo desea
             End Try
