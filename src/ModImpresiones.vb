@@ -1762,7 +1762,7 @@ Module ModImpresiones
             ' Busca el primer y el último carácter alfanumérico
             Inicio = Cadena.Length
             ' If non-empty decoded text holds no letter or digit, Inicio stays at the length and
-            ' Fin at -1. The Substring below then raises ArgumentOutOfRangeException.
+            ' Fin at -1, and the result is "".
             Fin = -1
             For I As Integer = 0 To Cadena.Length - 1
                 If EsAlfanumerico(Cadena.Substring(I, 1)) Then
@@ -1772,6 +1772,7 @@ Module ModImpresiones
             Next I
 
             ' Reemplaza por _ todo lo que no sea alfanumérico
+            If Fin < Inicio Then Exit Function
             Cadena = Cadena.Substring(Inicio, Fin - Inicio + 1)
             For I As Integer = 0 To Cadena.Length - 1
                 If EsAlfanumerico(Cadena.Substring(I, 1)) Then

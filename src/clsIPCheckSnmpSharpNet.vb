@@ -218,6 +218,7 @@ Public Class clsIPCheckSnmpSharpNet
         For Each Oid As clsOid In GetOIDs(clsOid.tipoOid.toMarca)
             S = ""
             If ProtocolVersion = SnmpSharpNet.SnmpVersion.Ver3 Then
+                S = Trim(SNMPGet(IP, Oid.OID, "GetPrinterManufacturer"))
             Else
                 If S.Length = 0 Or S.Trim.ToLower = "nosuchobject" Or S.Trim.ToLower = "nosuchinstance" Then
                     S = Trim(SNMPGet(IP, Oid.OID, "GetPrinterManufacturer"))
@@ -327,6 +328,7 @@ Public Class clsIPCheckSnmpSharpNet
             For Each sComm As String In Communities
                 Try
                     Dim snmp As New SnmpSharpNet.SimpleSnmp(sIP, sComm)
+                    snmp.Timeout = SnmpGetTimeout
                     If Not snmp.Valid Then
                         WriteLog("SNMP;" & sIP & ";" & sComm & ";" & Objetivo & ";" & sOID & ";Error 10: Invalid hostname/community", True)
                     Else
@@ -388,6 +390,7 @@ Public Class clsIPCheckSnmpSharpNet
             For Each sComm As String In Communities
                 Try
                     Dim snmp As New SnmpSharpNet.SimpleSnmp(sIP, sComm)
+                    snmp.Timeout = SnmpGetTimeout
                     If Not snmp.Valid Then
                         WriteLog("SNMP;" & sIP & ";" & sComm & ";" & Objetivo & ";" & sOID & ";Error 10: Invalid hostname/community", True)
                     Else

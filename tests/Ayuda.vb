@@ -95,6 +95,7 @@ Module Ayuda
         With New Global.EvneVex.clsIPCheckSnmpSharpNet
             .IP = ip
             .ProtocolVersion = SnmpSharpNet.SnmpVersion.Ver1
+            .SnmpGetTimeout = 2000
             .Communities = {"public"}
             .Procesar()
         End With

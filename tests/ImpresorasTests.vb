@@ -10,6 +10,7 @@ Public Class ImpresorasTests
     Public Sub BuscaEnLosRangosYGuardaLasImpresoras()
         NuevaCarpeta()
         CreateDatabase()
+        Cfg("snmpProtocolVersion") = "3"
         Dim s As New ServicioPrueba
         s.Iniciar()
         s.UpdateDevices()
@@ -19,6 +20,9 @@ Public Class ImpresorasTests
         Assert.Contains(";DEVICE;127.0.0.4;-;No es una impresora", log)
         Assert.Contains(";SNMP;127.0.0.5;public;Es una impresora?;1.3.6.1.2.1.43.10.2.1.4.1.1;Timeout", log)
         Assert.Contains(";DEVICE;127.0.0.5;-;No es una impresora", log)
+        Assert.Contains(";SNMP;127.0.0.2;public;GetPrinterManufacturer;1.3.6.1.2.1.43.8.2.1.14.1.1;Lexmark International", log)
+        ' Un modelo o una serie sin letras ni dígitos queda vacío
+        Assert.Equal("", Normalize("---"))
     End Sub
 
     <Fact>

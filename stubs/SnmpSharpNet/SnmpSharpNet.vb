@@ -59,7 +59,8 @@ Namespace SnmpSharpNet
     End Class
 
     Public Class SimpleSnmp
-        Private Const TimeoutMs As Integer = 2000
+        ''' <summary>Milliseconds to wait for the answer</summary>
+        Public Timeout As Integer = 2000
         Private ReadOnly _address As Net.IPAddress
         Private ReadOnly _community As String
         Private Shared _requestId As Integer = Environment.TickCount And &HFFFF
@@ -90,9 +91,9 @@ Namespace SnmpSharpNet
 
             Dim sinRespuesta As New SnmpException("No answer from " & _address.ToString & ": " & GetType(TimeoutException).FullName)
             Using udp As New UdpClient(_address.AddressFamily)
-                udp.Client.ReceiveTimeout = TimeoutMs
+                udp.Client.ReceiveTimeout = Timeout
                 udp.Send(message, message.Length, New IPEndPoint(_address, 161))
-                Dim deadline = DateTime.UtcNow.AddMilliseconds(TimeoutMs)
+                Dim deadline = DateTime.UtcNow.AddMilliseconds(Timeout)
                 Do
                     Dim answer() As Byte
                     Try
