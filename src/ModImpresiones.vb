@@ -9,8 +9,8 @@ Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' Data access for three SQLite files: System (OID catalog, classes, brands, articles, consultas
-''' and the machine fleet), Client (counters, control, valorOid) and Insumos (valorOid). Each method
-''' opens its own connection instead of sharing one.
+''' and the machine fleet), Client (counters, supplies, control, valorOid) and Insumos (valorOid).
+''' Each method opens its own connection instead of sharing one.
 ''' </summary>
 Module ModImpresiones
 
@@ -461,6 +461,17 @@ Module ModImpresiones
                     "ip TEXT NOT NULL, model TEXT NOT NULL, details TEXT NOT NULL)"
                 cm.ExecuteNonQuery()
 
+            End If
+
+            'Tabla de Insumos, que graba SaveSupplies
+            If Not TableExists(cn, "supplies") Then
+                WriteLog("DB;-;Crea tabla;Client.supplies", False)
+                cm.CommandText = "CREATE TABLE supplies (id INTEGER PRIMARY KEY NOT NULL, " & _
+                    "econgroup_id INTEGER NOT NULL, client_id INTEGER NOT NULL, " & _
+                    "serialnumber TEXT NOT NULL, readdate DATETIME NOT NULL, " & _
+                    "counterclass_id INTEGER NOT NULL, readvalue INTEGER NOT NULL, " & _
+                    "ip TEXT NOT NULL, model TEXT NOT NULL, oid TEXT NOT NULL)"
+                cm.ExecuteNonQuery()
             End If
 
             ' Control de versión
@@ -1339,8 +1350,9 @@ Module ModImpresiones
                     ",  readdate = datetime('now','localtime') " & _
                     " WHERE econgroup_id =" & SQLStr(GetIdGrupoEmpresario().ToString) & " AND serialnumber = " & _
                     SQLStr(Maquina.SN) & " AND counterclass_id = " & _
-                    SQLStr(50) & _
+                    SQLStr(50) & " AND oid = @oid" & _
                     " AND date(readdate) = date('now','localtime')"
+                cm.Parameters.AddWithValue("@oid", Trim(Oid))
             Else ' No existe, inserto
                 msg = "altaSupplies"
                 cmt = "INSERT INTO supplies (econgroup_id, client_id, serialnumber, readdate, " & _

@@ -15,7 +15,7 @@ Public Class BasesTests
         Assert.Equal({"10|Mono", "20|Color", "30|Digitalizacion", "40|Contador total", "50|Insumos", "60|SysData"},
                      Filas(sys, "SELECT id, name FROM counterclasses ORDER BY id"))
         Assert.Equal(10, Filas(sys, "SELECT id FROM brands").Count)
-        Assert.Equal({"control", "counters", "valorOid"},
+        Assert.Equal({"control", "counters", "supplies", "valorOid"},
                      Filas(Cfg.clientDbFullPath, "SELECT name FROM sqlite_master WHERE type = 'table' ORDER BY name"))
 
         Exec(sys, "DELETE FROM brands WHERE id = @p0", 10)

@@ -49,6 +49,14 @@ Public Class ImpresorasTests
         Procesar("127.0.0.2")
         Assert.Equal({"74|15000", "75|-999999", "90|Mesa de ayuda", "91|Oficina 1", "106|"},
                      Filas(Cfg.clientDbFullPath, "SELECT stc_oids_id, valor FROM valorOid WHERE stc_machines_id = 1 ORDER BY stc_oids_id"))
+
+        ' Niveles de insumos: una fila por OID y día
+        Dim m = GetDevice("LXA0001")
+        SaveSupplies(m, "1.3.6.1.2.1.43.11.1.1.9.1.1", 7500)
+        SaveSupplies(m, "1.3.6.1.2.1.43.11.1.1.9.1.2", 900)
+        SaveSupplies(m, "1.3.6.1.2.1.43.11.1.1.9.1.1", 7400)
+        Assert.Equal({"1.3.6.1.2.1.43.11.1.1.9.1.1|7400", "1.3.6.1.2.1.43.11.1.1.9.1.2|900"},
+                     Filas(Cfg.clientDbFullPath, "SELECT oid, readvalue FROM supplies ORDER BY oid"))
     End Sub
 
 End Class
