@@ -633,7 +633,7 @@ Module ModImpresiones
 
         End Try
 
-        cm.Dispose()
+        cm?.Dispose()
         cm = Nothing
 
         cn.Close()
@@ -1179,11 +1179,11 @@ Module ModImpresiones
 
                 ' Errors on this path are logged and not rethrown, so the caller cannot tell a
                 ' failed write from a saved one.
-                WriteLog("DB;" & Maquina.IP & ";Persistiendo Lectura;Error 13: falló la grabación en la basde del cliente: " & excpt.Message & " (" & cm.CommandText & ")", False)
+                WriteLog("DB;" & Maquina.IP & ";Persistiendo Lectura;Error 13: falló la grabación en la basde del cliente: " & excpt.Message & " (" & cm?.CommandText & ")", False)
 
             End Try
 
-            cm.Dispose()
+            cm?.Dispose()
             cm = Nothing
 
             ' Si la conexión se encuentra aun abierta, la cierro
@@ -1221,11 +1221,12 @@ Module ModImpresiones
 
             ' Busca una lectura con el mismo valor dentro del tiempo entre duplicados
             cm.CommandText = "SELECT serialnumber FROM counters WHERE econgroup_id = " & SQLStr(GetIdGrupoEmpresario().ToString) &
-            " AND readvalue = " & SQLStr(Counter) & " AND counterclass_id = " & SQLStr(IdClaseContador) &
+            " AND readvalue = " & SQLStr(Counter) & " AND counterclass_id = " & SQLStr(IdClaseContador) & " AND serialnumber = @serialnumber" &
             " AND datetime(readdate)>datetime('now','localtime','-" & My.Settings.tiempoEntreDuplicados & " minutes')"
+            cm.Parameters.AddWithValue("@serialnumber", Trim(Maquina.SN))
 
-            ' The duplicate search matches on group, value and counter class only, not on serial
-            ' number. A same-valued reading from any machine in the group therefore counts.
+            ' The duplicate search matches on group, value, counter class and serial number, so a
+            ' same-valued reading of another machine in the group does not count.
             ' Example: with tiempoEntreDuplicados at 10, rows whose readdate is later than local
             ' now minus 10 minutes are matched.
             rs = cm.ExecuteReader()
@@ -1236,7 +1237,7 @@ Module ModImpresiones
             If rs.Read Then ' Existe un duplicado, se elimina
                 msg = "deleteDuplicados"
                 cmt = "DELETE FROM counters WHERE econgroup_id = " & SQLStr(GetIdGrupoEmpresario().ToString) &
-                     " AND readvalue = " & SQLStr(Counter) & " AND counterclass_id = " & SQLStr(IdClaseContador) &
+                     " AND readvalue = " & SQLStr(Counter) & " AND counterclass_id = " & SQLStr(IdClaseContador) & " AND serialnumber = @serialnumber" &
                      " AND datetime(readdate)>datetime('now','localtime','-" & My.Settings.tiempoEntreDuplicados & " minutes')"
             Else ' No existe, inserto
                 msg = "alta"
@@ -1289,10 +1290,11 @@ Module ModImpresiones
 
         Catch excpt As Exception
 
-            WriteLog("DB;" & Maquina.IP & ";Persistiendo Lectura, Reintentos: " & cantidadReintentos & ";Error 13: falló la grabación en la basde del cliente: " & excpt.Message & " (" & cm.CommandText & ")", False)
+            WriteLog("DB;" & Maquina.IP & ";Persistiendo Lectura, Reintentos: " & cantidadReintentos & ";Error 13: falló la grabación en la basde del cliente: " & excpt.Message & " (" & cm?.CommandText & ")", False)
             ' This rethrow is the only way SaveCounter's retry loop learns of a failure. Without
             ' it, a failed write would end that loop as if it had succeeded.
-            Throw New Exception("DB;" & Maquina.IP & ";Persistiendo Lectura, Reintentos: " & cantidadReintentos & ";Error 13: falló la grabación en la basde del cliente: " & excpt.Message & " (" & cm.CommandText & ")")
+            cn.Close()
+            Throw New Exception("DB;" & Maquina.IP & ";Persistiendo Lectura, Reintentos: " & cantidadReintentos & ";Error 13: falló la grabación en la basde del cliente: " & excpt.Message & " (" & cm?.CommandText & ")")
 
         End Try
 
@@ -1375,12 +1377,12 @@ Module ModImpresiones
 
         Catch excpt As Exception
 
-            WriteLog("DB;" & Maquina.IP & ";Persistiendo Lectura;Error 13: falló la grabación en la basde del cliente: " & excpt.Message & " (" & cm.CommandText & ")", False)
+            WriteLog("DB;" & Maquina.IP & ";Persistiendo Lectura;Error 13: falló la grabación en la basde del cliente: " & excpt.Message & " (" & cm?.CommandText & ")", False)
             If Not IsNothing(tr) Then tr.Rollback()
 
         End Try
 
-        cm.Dispose()
+        cm?.Dispose()
         cm = Nothing
 
         ' Si la conexión se encuentra aun abierta, la cierro
@@ -1450,12 +1452,12 @@ Module ModImpresiones
 
         Catch excpt As Exception
 
-            WriteLog("DB;" & Maquina.IP & ";Persistiendo Lectura;Error 13: falló la grabación en la basde del cliente: " & excpt.Message & " (" & cm.CommandText & ")", False)
+            WriteLog("DB;" & Maquina.IP & ";Persistiendo Lectura;Error 13: falló la grabación en la basde del cliente: " & excpt.Message & " (" & cm?.CommandText & ")", False)
             If Not IsNothing(tr) Then tr.Rollback()
 
         End Try
 
-        cm.Dispose()
+        cm?.Dispose()
         cm = Nothing
 
         ' Si la conexión se encuentra aun abierta, la cierro

@@ -65,6 +65,9 @@ Public Class BasesTests
         Assert.Equal({"40|100", "40|200"}, Filas(Cfg.clientDbFullPath, Lecturas))
         SaveCounter(m, 40, 100)
         Assert.Equal({"40|200"}, Filas(Cfg.clientDbFullPath, Lecturas))
+        ' El mismo valor de otra máquina no es un duplicado
+        SaveCounter(New clsMaquina(0, "SN2") With {.IP = "127.0.0.8", .Model = "M"}, 40, 200)
+        Assert.Equal({"40|200", "40|200"}, Filas(Cfg.clientDbFullPath, Lecturas))
     End Sub
 
     <Fact>
