@@ -428,7 +428,7 @@ Public Class EvneVex
         Dim cnxCounters As New System.Data.SQLite.SQLiteConnection
         Try
             Dim sqlCmd As SQLiteCommand
-            Dim celda As [String]
+            Dim sysDbPath As String
 
             Dim tmpCsvFilename As String = My.Settings.countersFullPath & "." & Format(Now, "yyyy-MM-dd-HH-mm-ss") & ".csv"
             cnxCounters.ConnectionString = GetConnectionString("Client")
@@ -436,12 +436,12 @@ Public Class EvneVex
             sqlCmd = cnxCounters.CreateCommand
 
             sqlCmd.CommandType = CommandType.Text
-            celda = GetConnectionString("System")
-            celda = celda.Remove(0, celda.IndexOf("=") + 1)
-            celda = celda.Substring(0, celda.IndexOf(";"))
+            sysDbPath = GetConnectionString("System")
+            sysDbPath = sysDbPath.Remove(0, sysDbPath.IndexOf("=") + 1)
+            sysDbPath = sysDbPath.Substring(0, sysDbPath.IndexOf(";"))
 
             sqlCmd.CommandText = "ATTACH DATABASE @sysDbPath AS SYS"
-            sqlCmd.Parameters.AddWithValue("@sysDbPath", celda)
+            sqlCmd.Parameters.AddWithValue("@sysDbPath", sysDbPath)
             sqlCmd.ExecuteNonQuery()
             sqlCmd.Parameters.Clear()
             sqlCmd.CommandText = "select c.id, ec.name as Grupo_Economico, cli.name as Cliente, serialnumber as Nro_Serie, readdate as Fecha_Lectura, cc.name as Clase_Contador, readvalue as Valor, ip, model as Modelo from counters c " & _
