@@ -564,7 +564,7 @@ Public Class EvneVex
                 oReq.UseBinary = True
                 oReq.EnableSsl = IIf(My.Settings.sysUpdateFtpSslEnable.Trim = "1", True, False)
                 oReq.Method = System.Net.WebRequestMethods.Ftp.DownloadFile
-                ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+                ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertificates
 
                 Using oFtpRes As FtpWebResponse = oReq.GetResponse
                     Using oResStrm As Stream = oFtpRes.GetResponseStream
@@ -708,7 +708,7 @@ Public Class EvneVex
                     oReq.Credentials = New NetworkCredential(My.Settings.ftpUser, My.Settings.ftpPass)
                     oReq.Method = System.Net.WebRequestMethods.Ftp.UploadFile     'STOR
                     oReq.EnableSsl = IIf(My.Settings.ftpSslEnable.Trim = "1", True, False)
-                    ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptAllCertifications
+                    ServicePointManager.ServerCertificateValidationCallback = AddressOf AcceptValidCertificates
 
                     Dim oFileData As Byte() = File.ReadAllBytes(filename)
                     Dim oFileStream As System.IO.Stream = oReq.GetRequestStream()
@@ -728,7 +728,7 @@ Public Class EvneVex
 
     End Sub
 
-    Public Function AcceptAllCertifications(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
+    Public Function AcceptValidCertificates(ByVal sender As Object, ByVal certification As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As SslPolicyErrors) As Boolean
         Return sslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
 
