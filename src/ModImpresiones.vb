@@ -66,8 +66,6 @@ Module ModImpresiones
         Dim cn As New SQLiteConnection
         Dim cm As SQLiteCommand
 
-        Dim rs As SQLiteDataReader
-
         Try
 
             ' Crea el archivo si no existe
@@ -649,8 +647,6 @@ Module ModImpresiones
 
         Dim cn As New SQLiteConnection
         Dim cm As SQLiteCommand
-
-        Dim rs As SQLiteDataReader
 
         Try
 
@@ -1585,7 +1581,6 @@ Module ModImpresiones
         Dim cn As New SQLiteConnection
         Dim cm As SQLiteCommand ' Objeto SQLiteCommand para realizar la operación 
         Dim rs As SQLiteDataReader ' Data reader para la búsqueda
-        Dim Existe As Boolean = False ' Indica no existencia del equipo por default
 
         ' An unmatched serial number returns this object with ID 0 and the given SN. The ID > 0
         ' guards in the Get* functions rely on that.
@@ -1621,7 +1616,6 @@ Module ModImpresiones
             maq.Model = Trim(rs.Item("Modelo") & "")
             ' Estado is True only when status is exactly 1.
             maq.Estado = (Trim(rs.Item("Estado") & "") = "1")
-            Existe = True
         End If
 
         rs.Close()

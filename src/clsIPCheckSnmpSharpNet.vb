@@ -1,5 +1,3 @@
-Imports System.Net
-
 ''' <summary>
 ''' Clase para cumplir cada thread
 ''' </summary>
@@ -314,14 +312,7 @@ Public Class clsIPCheckSnmpSharpNet
     Private Function SNMPGet(ByVal sIP As String, ByVal sOID As String, Optional Objetivo As String = "") As String
         Dim result As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType)
         Dim oids() As String = {sOID}
-        Dim par As SnmpSharpNet.SnmpVersion
-        If ProtocolVersion = SnmpSharpNet.SnmpVersion.Ver3 Then
-            par = SnmpSharpNet.SnmpVersion.Ver1
-        Else
-            par = ProtocolVersion
-        End If
 
-        Dim ipAddr As IPAddress = IPAddress.None
         If SnmpSharpNet.IpAddress.IsIP(sIP) Then
             ' Communities are tried in order. The first one that returns a value wins, and
             ' failures are logged before the next one is tried.
@@ -378,14 +369,7 @@ Public Class clsIPCheckSnmpSharpNet
     Private Function SNMPGetSupplies(ByVal sIP As String, ByVal sOID As String, Optional Objetivo As String = "") As String
         Dim result As Dictionary(Of SnmpSharpNet.Oid, SnmpSharpNet.AsnType)
         Dim oids() As String = {sOID}
-        Dim par As SnmpSharpNet.SnmpVersion
-        If ProtocolVersion = SnmpSharpNet.SnmpVersion.Ver3 Then
-            par = SnmpSharpNet.SnmpVersion.Ver1
-        Else
-            par = ProtocolVersion
-        End If
 
-        Dim ipAddr As IPAddress = IPAddress.None
         If SnmpSharpNet.IpAddress.IsIP(sIP) Then
             For Each sComm As String In Communities
                 Try
