@@ -114,7 +114,7 @@ Public Class EvneVex
         End If
         WriteLog("CONFIG;-;Comunidades SNMP en las que se realizarán las búsquedas: ", False)
         For Each i In Me._snmpCommunities
-            WriteLog("CONFIG;-;  " & i.ToString, False)
+            WriteLog("CONFIG;-;  " & i, False)
         Next
         WriteLog("CONFIG;-;   Nota: Normalmente es 'public'. Separar con ','. Ejemplo: 'public,monitoring'", False)
         WriteLog("CONFIG;-;Detectar equipos haciendo consultas por rangos de IPs: " & My.Settings.snmpBroadcastBySubnets.Trim, False)

@@ -95,7 +95,7 @@ Public Class clsIPCheckSnmpSharpNet
     ''' </summary>
     Public Function isAPrinter(ByVal IP As String) As Boolean
         Dim S As String = ""
-        If IP.ToString.Trim.Length > 0 Then
+        If IP.Trim.Length > 0 Then
             If ProtocolVersion = SnmpSharpNet.SnmpVersion.Ver3 Then
                 If S.Length = 0 Or S.Trim.ToLower = "nosuchobject" Or S.Trim.ToLower = "nosuchinstance" Then
                     S = Trim(SNMPGet(IP, SNMP_TPC_OID, "Es una impresora?"))
@@ -338,7 +338,7 @@ Public Class clsIPCheckSnmpSharpNet
                         End If
                     End If
                 Catch ex1 As SnmpSharpNet.SnmpException
-                    Dim S As String = ex1.Message.ToString
+                    Dim S As String = ex1.Message
                     ' Shortens exception text for the log. For example, "Se produjo una
                     ' excepción de tipo X" becomes "X", with the prefix and the following
                     ' space removed.
@@ -351,7 +351,7 @@ Public Class clsIPCheckSnmpSharpNet
                     End If
                     WriteLog("SNMP;" & sIP & ";" & sComm & ";" & Objetivo & ";" & sOID & ";" & S, True)
                 Catch ex As Exception
-                    WriteLog("SNMP;" & sIP & ";" & sComm & ";" & Objetivo & ";" & sOID & ";Error 9:" & ex.Message.ToString, True)
+                    WriteLog("SNMP;" & sIP & ";" & sComm & ";" & Objetivo & ";" & sOID & ";Error 9:" & ex.Message, True)
                 End Try
             Next
         Else
@@ -390,7 +390,7 @@ Public Class clsIPCheckSnmpSharpNet
                         End If
                     End If
                 Catch ex1 As SnmpSharpNet.SnmpException
-                    Dim S As String = ex1.Message.ToString
+                    Dim S As String = ex1.Message
                     If S.IndexOf("TimeoutException") > 0 Then
                         S = "Timeout"
                     ElseIf S.StartsWith("Se produjo una excepción de tipo") Then
@@ -400,7 +400,7 @@ Public Class clsIPCheckSnmpSharpNet
                     End If
                     WriteLog("SNMP;" & sIP & ";" & sComm & ";" & Objetivo & ";" & sOID & ";" & S, True)
                 Catch ex As Exception
-                    WriteLog("SNMP;" & sIP & ";" & sComm & ";" & Objetivo & ";" & sOID & ";Error 9:" & ex.Message.ToString, True)
+                    WriteLog("SNMP;" & sIP & ";" & sComm & ";" & Objetivo & ";" & sOID & ";Error 9:" & ex.Message, True)
                 End Try
             Next
         Else
