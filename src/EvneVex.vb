@@ -505,7 +505,6 @@ Public Class EvneVex
 
     End Sub
     Public Sub EliminarArchivosEnviados()
-        Dim strFullFilename As String = ""
         Dim filePath As String = ""
         Dim fileFilter As String = ""
         Dim filename As String = ""

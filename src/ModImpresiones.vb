@@ -1473,7 +1473,6 @@ Module ModImpresiones
         Dim cm As SQLiteCommand
         Dim rs As SQLiteDataReader
         Dim cmt As String ' Comando para la grabación de la versión
-        Dim msg As String ' Mensaje de error (si es que existe)
 
         ' The connection opens outside the Try, so a failure to open reaches the caller.
         cn.ConnectionString = GetConnectionString("Client")
@@ -1532,7 +1531,6 @@ Module ModImpresiones
             rs = cm.ExecuteReader()
 
             If rs.Read Then ' La versión existe, update
-                msg = "actualización"
                 cmt = "UPDATE control SET version = " & SQLStr(Version) & ", fecha_version = datetime('now','localtime'), " & _
                     " ip = " & SQLStr(IP) & _
                     ", hostname = " & SQLStr(hostname) & _
@@ -1540,7 +1538,6 @@ Module ModImpresiones
                     ", sqlite_version = " & SQLStr(sqlite_ver) & _
                     " WHERE id = 1"
             Else ' No existe, inserto con ID = 1
-                msg = "alta"
                 cmt = "INSERT INTO control (id, version,ip,hostname,so,fecha_version,sqlite_version) VALUES (" & _
                     SQLStr("1") & "," & SQLStr(Version) & "," & SQLStr(IP) & "," & SQLStr(hostname) & _
                     "," & SQLStr(myOS) & ",datetime('now','localtime')" & _
