@@ -320,64 +320,64 @@ Public Class EvneVex
         Me.timerBroadcast.Enabled = False
 
         Try
-        Dim listaArchivos As New Collection
-        AutomaticUpdate(My.Settings.sysAutomaticUpdates.Trim = "1")
-        WriteLog("PROCESS;-;**************************************", False)
-        WriteLog("PROCESS;-;Verificando estado de bases y tablas", False)
-        CreateDatabase()
-        WriteLog("PROCESS;-;Fin verificación estado de bases y tablas", False)
-        WriteLog("PROCESS;-;**************************************", False)
-        WriteLog("PROCESS;-;**************************************", False)
-        WriteLog("PROCESS;-;Iniciando actualización de lecturas", False)
-        UpdateDevices()
-        actualizacionesHechasHoy += 1
-        WriteLog("PROCESS;-;Finalizó la actualización N°" & Format(Me.actualizacionesHechasHoy) & " del día", False)
-        WriteLog("PROCESS;-;**************************************", False)
+            Dim listaArchivos As New Collection
+            AutomaticUpdate(My.Settings.sysAutomaticUpdates.Trim = "1")
+            WriteLog("PROCESS;-;**************************************", False)
+            WriteLog("PROCESS;-;Verificando estado de bases y tablas", False)
+            CreateDatabase()
+            WriteLog("PROCESS;-;Fin verificación estado de bases y tablas", False)
+            WriteLog("PROCESS;-;**************************************", False)
+            WriteLog("PROCESS;-;**************************************", False)
+            WriteLog("PROCESS;-;Iniciando actualización de lecturas", False)
+            UpdateDevices()
+            actualizacionesHechasHoy += 1
+            WriteLog("PROCESS;-;Finalizó la actualización N°" & Format(Me.actualizacionesHechasHoy) & " del día", False)
+            WriteLog("PROCESS;-;**************************************", False)
 
-        EliminarArchivosEnviados()
+            EliminarArchivosEnviados()
 
-        Dim dstClientDbFilename As String
+            Dim dstClientDbFilename As String
 
-        If Dir(My.Settings.clientDbFullPath, FileAttribute.Normal) = "" Then
-            WriteSysLog("  No se encontró el archivo SQLite con las lecturas del cliente:" & My.Settings.clientDbFullPath)
-        Else
-            dstClientDbFilename = My.Settings.clientDbFullPath & "." & Format(Now, "yyyy-MM-dd-HH-mm-ss")
-            File.Copy(My.Settings.clientDbFullPath, dstClientDbFilename)
-            listaArchivos.Add(dstClientDbFilename)
-            If Dir(My.Settings.logFullPath, FileAttribute.Normal) = "" Then
-                WriteSysLog("  No se encontró el archivo de log:" & My.Settings.logFullPath)
+            If Dir(My.Settings.clientDbFullPath, FileAttribute.Normal) = "" Then
+                WriteSysLog("  No se encontró el archivo SQLite con las lecturas del cliente:" & My.Settings.clientDbFullPath)
             Else
-                dstClientDbFilename = My.Settings.logFullPath & "_" & Format(Now, "yyyy-MM-dd-HH-mm-ss") & ".gz"
-                dstClientDbFilename = CompressFile(My.Settings.logFullPath, dstClientDbFilename)
-                If My.Settings.sendlogftpEnable.Trim = "1" Then
-                    listaArchivos.Add(dstClientDbFilename)
+                dstClientDbFilename = My.Settings.clientDbFullPath & "." & Format(Now, "yyyy-MM-dd-HH-mm-ss")
+                File.Copy(My.Settings.clientDbFullPath, dstClientDbFilename)
+                listaArchivos.Add(dstClientDbFilename)
+                If Dir(My.Settings.logFullPath, FileAttribute.Normal) = "" Then
+                    WriteSysLog("  No se encontró el archivo de log:" & My.Settings.logFullPath)
+                Else
+                    dstClientDbFilename = My.Settings.logFullPath & "_" & Format(Now, "yyyy-MM-dd-HH-mm-ss") & ".gz"
+                    dstClientDbFilename = CompressFile(My.Settings.logFullPath, dstClientDbFilename)
+                    If My.Settings.sendlogftpEnable.Trim = "1" Then
+                        listaArchivos.Add(dstClientDbFilename)
+                    End If
                 End If
             End If
-        End If
 
-        'Si se debe enviar datos a CD: Datos de cliente y log
-        If My.Settings.sendmailEnable = "1" Or My.Settings.sendftpEnable = "1" Then
-            WriteSysLog("*********************************************")
-            WriteSysLog("Preparando envío de archivos a CD")
-            If My.Settings.sendmailEnable = "1" Then
-                WriteSysLog(" Envío por mail")
-                SendMail(listaArchivos)
+            'Si se debe enviar datos a CD: Datos de cliente y log
+            If My.Settings.sendmailEnable = "1" Or My.Settings.sendftpEnable = "1" Then
+                WriteSysLog("*********************************************")
+                WriteSysLog("Preparando envío de archivos a CD")
+                If My.Settings.sendmailEnable = "1" Then
+                    WriteSysLog(" Envío por mail")
+                    SendMail(listaArchivos)
+                End If
+                If My.Settings.sendftpEnable = "1" Then
+                    WriteSysLog(" Envío por FTP")
+                    SendFtp(listaArchivos)
+                End If
+                WriteSysLog("Fin envío de archivos a CD")
+                WriteSysLog("*********************************************")
             End If
-            If My.Settings.sendftpEnable = "1" Then
-                WriteSysLog(" Envío por FTP")
-                SendFtp(listaArchivos)
-            End If
-            WriteSysLog("Fin envío de archivos a CD")
-            WriteSysLog("*********************************************")
-        End If
 
-        If ((My.Settings.sendmailEnable = "1") Or (My.Settings.sendftpEnable = "1")) And listaArchivos.Count > 0 Then
-            ResetLog()
-        End If
+            If ((My.Settings.sendmailEnable = "1") Or (My.Settings.sendftpEnable = "1")) And listaArchivos.Count > 0 Then
+                ResetLog()
+            End If
 
         Finally
-        Me.timerBroadcast.Interval = 1000 * 60  ' 60 segundos
-        Me.timerBroadcast.Enabled = True
+            Me.timerBroadcast.Interval = 1000 * 60  ' 60 segundos
+            Me.timerBroadcast.Enabled = True
         End Try
 
     End Sub
@@ -661,20 +661,20 @@ Public Class EvneVex
 
         Try
             Using gMailMsg As New System.Net.Mail.MailMessage(My.Settings.mailFrom, My.Settings.mailTo, My.Settings.mailSubject, My.Settings.mailBody)
-            gMailMsg.IsBodyHtml = False
-            gMailMsg.Priority = System.Net.Mail.MailPriority.High
+                gMailMsg.IsBodyHtml = False
+                gMailMsg.Priority = System.Net.Mail.MailPriority.High
 
-            For Each i As String In files
-                gMailMsg.Attachments.Add(New System.Net.Mail.Attachment(i, "application/octet-stream"))
-            Next
+                For Each i As String In files
+                    gMailMsg.Attachments.Add(New System.Net.Mail.Attachment(i, "application/octet-stream"))
+                Next
 
-            Using gMailSmtp As New System.Net.Mail.SmtpClient(My.Settings.smtpServer, CInt(My.Settings.smtpPort))
-            gMailSmtp.UseDefaultCredentials = False
-            gMailSmtp.Credentials = New System.Net.NetworkCredential(My.Settings.smtpUser, My.Settings.smtpPass)
-            gMailSmtp.EnableSsl = IIf(My.Settings.smtpSslEnable.Trim = "1", True, False)
-            gMailSmtp.Timeout = Me._smtp_timeout * 1000
-            gMailSmtp.Send(gMailMsg)
-            End Using
+                Using gMailSmtp As New System.Net.Mail.SmtpClient(My.Settings.smtpServer, CInt(My.Settings.smtpPort))
+                    gMailSmtp.UseDefaultCredentials = False
+                    gMailSmtp.Credentials = New System.Net.NetworkCredential(My.Settings.smtpUser, My.Settings.smtpPass)
+                    gMailSmtp.EnableSsl = IIf(My.Settings.smtpSslEnable.Trim = "1", True, False)
+                    gMailSmtp.Timeout = Me._smtp_timeout * 1000
+                    gMailSmtp.Send(gMailMsg)
+                End Using
             End Using
 
             WriteSysLog("  Mail enviado")

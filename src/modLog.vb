@@ -21,14 +21,14 @@ Module modLog
 
             Try
                 Using fs As New FileStream(FullPath, FileMode.OpenOrCreate, FileAccess.Write)
-                Dim sw As New StreamWriter(fs)
-                ' OpenOrCreate keeps existing content and starts at offset 0, so seeking to the
-                ' end makes this append instead of overwriting the file's start.
-                sw.BaseStream.Seek(0, SeekOrigin.End)
-                sw.WriteLine(strData)
-                sw.Flush()
-                sw.Close()
-                sw = Nothing
+                    Dim sw As New StreamWriter(fs)
+                    ' OpenOrCreate keeps existing content and starts at offset 0, so seeking to the
+                    ' end makes this append instead of overwriting the file's start.
+                    sw.BaseStream.Seek(0, SeekOrigin.End)
+                    sw.WriteLine(strData)
+                    sw.Flush()
+                    sw.Close()
+                    sw = Nothing
                 End Using
             Catch ex As Exception
                 'Maneja y lanza la excepcion si lo desea
